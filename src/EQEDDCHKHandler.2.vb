@@ -834,7 +834,7 @@ Partial Public Class EQEDDCHKHandler
         If IsDate(currentRow.Item("sample_receipt_date")) AndAlso _
            IsDate(currentRow.Item("sample_date")) Then
 
-            Dim receiptDate As DateTime = GetSampleReceiptDate(e.Row)
+            Dim receiptDate As DateTime = GetSamplingReceiptDate(e.Row)
             Dim sampleDate As DateTime = GetSampleDate(e.Row)
 
             ' Equal dates pass; only a receipt strictly before the sample date is flagged. A

@@ -291,6 +291,37 @@ Partial Public Class EQEDDCHKHandler
                 edp.AfterCellUpdate(sender, e.Cell.Row.Cells.Item("sys_sample_code"))
         End Select
     End Sub
+    Private Sub TestResults_Refresh(ByVal sender As Object, ByVal e As Object, edp As Object)
+        ' Each edited column re-validates the cells whose checks read it: the lab cells (ERR25),
+        ' dilution_factor (ERR34), result_value (ERR29) and detect_flag (ERR23).
+        Select Case e.Cell.Column.Key.ToLower
+            Case "analysis_location"
+                LabCells_Refresh(sender, e, edp)
+            Case "prep_method"
+                edp.AfterCellUpdate(sender, e.Cell.Row.Cells.Item("dilution_factor"))
+            Case "cas_rn"
+                edp.AfterCellUpdate(sender, e.Cell.Row.Cells.Item("result_value"))
+                edp.AfterCellUpdate(sender, e.Cell.Row.Cells.Item("detect_flag"))
+            Case "reporting_detection_limit", "result_type_code"
+                edp.AfterCellUpdate(sender, e.Cell.Row.Cells.Item("detect_flag"))
+        End Select
+    End Sub
+    Private Sub TestResultsQC_Refresh(ByVal sender As Object, ByVal e As Object, edp As Object)
+        ' QC results also re-check reportable_result (ERR02) and detect_flag (ERR22, ERR23).
+        Select Case e.Cell.Column.Key.ToLower
+            Case "lab_qualifiers"
+                edp.AfterCellUpdate(sender, e.Cell.Row.Cells.Item("reportable_result"))
+            Case "result_value", "result_type_code", "reporting_detection_limit"
+                edp.AfterCellUpdate(sender, e.Cell.Row.Cells.Item("detect_flag"))
+            Case "analysis_location"
+                LabCells_Refresh(sender, e, edp)
+        End Select
+    End Sub
+    Private Sub LabCells_Refresh(ByVal sender As Object, ByVal e As Object, edp As Object)
+        For Each name As String In New String() {"lab_name_code", "qc_level", "lab_sample_id", "lab_matrix_code", "dilution_factor"}
+            edp.AfterCellUpdate(sender, e.Cell.Row.Cells.Item(name))
+        Next
+    End Sub
 
 #End Region
 

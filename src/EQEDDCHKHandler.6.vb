@@ -72,6 +72,14 @@ Partial Public Class EQEDDCHKHandler
     End Sub
 
 #Region "TestAnalysiss"
+    Private Structure TestAlternateKey
+        Dim sample_id As Integer
+        Dim analytic_method As String
+        Dim analysis_date As Date
+        Dim fraction As String
+        Dim test_type As String
+    End Structure
+
     Private TestID As Integer
     Private key As TestAlternateKey
     Public Function GetTestID(ByVal eddRow As DataRow, ByVal targetRow As DataRow) As Integer
@@ -114,6 +122,16 @@ Partial Public Class EQEDDCHKHandler
             End If
         End If
         Return TestID
+    End Function
+
+    ''' <summary>
+    ''' The sample_id of the dt_sample row, in the target row's DataSet, with the EDD row's
+    ''' sys_sample_code; -1 where there is none.
+    ''' </summary>
+    Private Function GetSampleId(ByVal eddRow As DataRow, ByVal targetRow As DataRow) As Integer
+        Dim rows() As DataRow = targetRow.Table.DataSet.Tables("dt_sample").Select("sys_sample_code = '" & eddRow.Item("sys_sample_code").ToString.Replace("'", "''") & "'")
+        If rows.Length > 0 Then Return rows(0).Item("sample_id")
+        Return -1
     End Function
 #End Region
 #Region "Custom Populate Methods for Measurements"

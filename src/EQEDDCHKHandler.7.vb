@@ -17,6 +17,14 @@ Partial Public Class EQEDDCHKHandler
         Return DateTime.Parse(str)
     End Function
 
+    ''' <summary>
+    ''' Returns the sample date, time of day included.
+    ''' </summary>
+    ''' <param name="eddRow">EDD data row</param>
+    Public Function GetSampleDate(eddRow As DataRow) As DateTime
+        Return CDate(eddRow("sample_date"))
+    End Function
+
 End Class
 
 
