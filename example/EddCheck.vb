@@ -68,9 +68,8 @@ Public Class EddSession
     End Function
 
     Private Shared Function Changes(data As DataSet) As String
-        Dim changed As DataSet = data.GetChanges()
-        If changed Is Nothing Then Return ""
-        Return String.Join(vbLf, changed.Tables.Cast(Of DataTable)().SelectMany(Function(t) t.Rows.Cast(Of DataRow)()).Select(
+        Return String.Join(vbLf, data.Tables.Cast(Of DataTable)().SelectMany(Function(t) t.Rows.Cast(Of DataRow)()).Where(
+            Function(r) r.RowState <> DataRowState.Unchanged).Select(
             Function(r) r.Table.TableName & ": " & String.Join(", ", r.Table.Columns.Cast(Of DataColumn)().Where(
                 Function(c) Not r.IsNull(c)).Select(Function(c) c.ColumnName & "=" & Format(r(c))))))
     End Function
