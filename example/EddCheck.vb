@@ -31,11 +31,13 @@ Public Class EddSession
         Handler.Grid_AfterCellUpdate(host, New CellEventArgs(cell), host)
     End Sub
 
-    ''' <summary>The cell button of a Files_v1 row: the handler's open-file dialog.</summary>
-    Public Sub Attach(row As Integer)
+    ''' <summary>The cell button of a Files_v1 row: the handler's open-file dialog; then the row it filled.</summary>
+    Public Function Attach(row As Integer) As String
         Dim cell As New GridCell(New GridRow(Efd.Tables("Files_v1").Rows(row)), "file_name")
+        Efd.AcceptChanges()
         Handler.Grid_ClickCellButton(host, New CellEventArgs(cell), host)
-    End Sub
+        Return Changes(Efd)
+    End Function
 
     ''' <summary>The pre-sampling EDD's name, then the rows it added.</summary>
     Public Function Presample(task As String, fieldOrLab As String) As String
@@ -103,7 +105,7 @@ Public Class EddCheck
                         session.SetCell(words(1), CInt(words(2)), words(3), String.Join(" ", words.Skip(4)))
                         Console.WriteLine(session.Errors())
                     Case "attach"
-                        session.Attach(CInt(words(1)))
+                        Console.WriteLine(session.Attach(CInt(words(1))))
                         Console.WriteLine(session.Errors())
                     Case "presample"
                         Console.WriteLine(session.Presample(words(1), words(2)))
