@@ -1,7 +1,6 @@
 ' Plain stand-ins for the host program's file loaders. Each fills the format's tables the way a
 ' user fills cells: NewRow, every cell set by column name (empty text as DBNull), then Rows.Add,
 ' so that every ColumnChanged and RowChanged check of the handler runs during the load.
-Imports System.IO.Compression
 Imports ExcelDataReader
 Imports EarthSoft.EDP
 
