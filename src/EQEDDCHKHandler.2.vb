@@ -771,7 +771,9 @@ Partial Public Class EQEDDCHKHandler
         Dim currentRow As DataRow = e.Row
         Dim resultValue As Decimal
         ' Only a row whose cas_rn is something other than PAINT reports a missing result_value.
-        ' The other branches go straight to the numeric check.
+        ' The other branches check only a value that is present.
+        RemoveError(e.Row, e.Row.Table.Columns("result_value"), EddErrors.ResultValueMissing)
+        RemoveError(e.Row, e.Row.Table.Columns("result_value"), EddErrors.ResultValueNotNumeric)
         If Not currentRow.IsNull("cas_rn") Then
             If Not currentRow("cas_rn").ToString.ToUpper = "PAINT" Then
 
@@ -795,7 +797,7 @@ Partial Public Class EQEDDCHKHandler
 
             Else
 
-                If Not Decimal.TryParse(CStr(currentRow("result_value")), resultValue) Then
+                If Not currentRow.IsNull("result_value") AndAlso Not Decimal.TryParse(CStr(currentRow("result_value")), resultValue) Then
 
                     AddError(e.Row, e.Row.Table.Columns("result_value"), EddErrors.ResultValueNotNumeric)
 
@@ -807,7 +809,7 @@ Partial Public Class EQEDDCHKHandler
             End If
         Else
 
-            If Not Decimal.TryParse(CStr(currentRow("result_value")), resultValue) Then
+            If Not currentRow.IsNull("result_value") AndAlso Not Decimal.TryParse(CStr(currentRow("result_value")), resultValue) Then
 
                 AddError(e.Row, e.Row.Table.Columns("result_value"), EddErrors.ResultValueNotNumeric)
 

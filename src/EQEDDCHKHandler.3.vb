@@ -315,6 +315,9 @@ Partial Public Class EQEDDCHKHandler
                 edp.AfterCellUpdate(sender, e.Cell.Row.Cells.Item("detect_flag"))
             Case "analysis_location"
                 LabCells_Refresh(sender, e, edp)
+            Case "cas_rn"
+                edp.AfterCellUpdate(sender, e.Cell.Row.Cells.Item("result_value"))
+                edp.AfterCellUpdate(sender, e.Cell.Row.Cells.Item("detect_flag"))
         End Select
     End Sub
     Private Sub LabCells_Refresh(ByVal sender As Object, ByVal e As Object, edp As Object)

@@ -264,6 +264,7 @@ Partial Public Class EQEDDCHKHandler
                 ERR28(e)
             Case "sample_date"
                 ERR28(e)
+                ERR30(e)
             ' A change in sample type runs both the sample match check and the parent sample
             ' check.
             Case "sample_type_code"
@@ -273,7 +274,7 @@ Partial Public Class EQEDDCHKHandler
                 ERR21(e)
             Case "sample_date"
 
-            Case "sample_receipt_date"
+            Case "sample_receipt_date", "sample_receipt_time"
                 ERR30(e)
             Case "sys_loc_code"
                 ERR19(e)
@@ -384,6 +385,7 @@ Partial Public Class EQEDDCHKHandler
                 ERR02(e)
             Case "lab_qualifiers"
                 ERR02(e)
+                ERR33(e)
             Case "organic_yn"
             Case "analysis_date"
                 ERR08_09_10(e, e.Column.ColumnName, Smp_TrsQc)
@@ -393,6 +395,7 @@ Partial Public Class EQEDDCHKHandler
                 ERR08_09_10(e, e.Column.ColumnName, Smp_TrsQc)
             Case "result_value"
                 ERR22(e)
+                ERR29(e)
             Case "detect_flag"
                 ERR22(e)
                 ERR23(e)
@@ -405,14 +408,10 @@ Partial Public Class EQEDDCHKHandler
                 ERR25(e)
             Case "dilution_factor"
                 ERR25(e)
-            Case "result_value"
-                ERR29(e)
             Case "validator_qualifiers"
                 ERR31(e)
             Case "interpreted_qualifiers"
                 ERR32(e)
-            Case "lab_qualifiers"
-                ERR33(e)
 
         End Select
     End Sub
@@ -465,7 +464,7 @@ Partial Public Class EQEDDCHKHandler
         ' Null fields format as empty text, so those values become '' in the filter.
         testCriteria = String.Format(TEST_CRITERIA, e.Row.ItemArray)
 
-        If testCriteria.IndexOf("#") >= 0 Then
+        If testCriteria.IndexOf("''") >= 0 Then
             'do nothing test only runs if all required data is supplied
         Else
             ' A match in either the result table or the QC result table clears TEST_65_ERR. No

@@ -43,6 +43,20 @@ Public Class Checks
     End Sub
 
     <Fact>
+    Public Sub ResultValueCarriesOnlyTheErrorOfItsOutcome()
+        Dim row = AddRow(s, "TestResults_v1", "cas_rn=PAINT", "result_value=")
+        Assert.Empty(s.Err.Items)
+        row("cas_rn") = "71-43-2"
+        Dim codes = Function() s.Err.Items.Where(Function(i) i.Column Is row.Table.Columns("result_value")).Select(Function(i) CInt(i.Code))
+        row("result_value") = DBNull.Value
+        Assert.Equal({CInt(EddErrors.ResultValueMissing)}, codes())
+        row("result_value") = "abc"
+        Assert.Equal({CInt(EddErrors.ResultValueNotNumeric)}, codes())
+        row("result_value") = "2.5"
+        Assert.Empty(codes())
+    End Sub
+
+    <Fact>
     Public Sub QCResultChecks()
         Dim row = AddRow(s, "TestResultsQC_v1", "reportable_result=Yes", "lab_qualifiers=E", "result_type_code=TIC", "detect_flag=Y",
                          "validator_qualifiers=J, ", "interpreted_qualifiers=U,")
@@ -54,6 +68,10 @@ Public Class Checks
         row("result_value") = "3"
         Assert.False(HasError(s, row, "reportable_result", EddErrors.InvalidFieldValue))
         Assert.False(HasError(s, row, "detect_flag", EddErrors.InvalidDetectFlag))
+        row("result_value") = "abc"
+        row("lab_qualifiers") = "J,"
+        Assert.True(HasError(s, row, "result_value", EddErrors.ResultValueNotNumeric))
+        Assert.True(HasError(s, row, "lab_qualifiers", EddErrors.QUALIFIERS_57_ERR))
     End Sub
 
     <Fact>
@@ -86,6 +104,7 @@ Public Class Checks
         Dim cells = {"sys_sample_code=S1", "lab_anl_method_name=SW8260", "analysis_date=2026-03-03", "total_or_dissolved=T", "test_type=INITIAL"}
         Dim batch = AddRow(s, "TestBatch_v1", cells)
         Assert.True(HasError(s, batch, Nothing, EddErrors.TEST_65_ERR))
+        Assert.False(HasError(s, AddRow(s, "TestBatch_v1", cells.Take(4).ToArray()), Nothing, EddErrors.TEST_65_ERR))
         AddRow(s, "TestResultsQC_v1", cells)
         batch("test_batch_id") = "B1"
         Assert.False(HasError(s, batch, Nothing, EddErrors.TEST_65_ERR))

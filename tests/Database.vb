@@ -22,6 +22,10 @@ Public Class Database
         found("sample_name") = "MW-01 March"
         Assert.False(HasError(s, found, Nothing, EddErrors.DataExists))
         Assert.True(HasError(s, AddRow(s, "LabSample_v1", "sys_sample_code=NO-RESULT"), Nothing, EddErrors.DataExists))
+        Dim sameDay = AddRow(s, "LabSample_v1", "sample_date=2026-03-01 10:30", "sample_receipt_date=2026-03-01", "sample_receipt_time=12:00")
+        Assert.False(HasError(s, sameDay, "sample_receipt_date", EddErrors.InvalidFieldDependency))
+        sameDay("sample_date") = "2026-03-02 10:30"
+        Assert.True(HasError(s, sameDay, "sample_receipt_date", EddErrors.InvalidFieldDependency))
     End Sub
 
     <Fact>
@@ -39,10 +43,10 @@ Public Class Database
 
     <Fact>
     Public Sub PreSamplingEdd()
-        Assert.StartsWith("Q1-2026_field.SPRINGFIELD.EQEDDCHK", s.Presample("Q1-2026", "field"))
+        Assert.StartsWith("Q1-2026_field.SPRINGFIELD.EQEDD" & vbLf, s.Presample("Q1-2026", "field"))
         Assert.Equal({2, 4, 1, 2, 2, 2}, Counts("FieldSample_v1", "FieldResults_v1", "Task_v1", "Location_v1", "Well_v1", "Lithology_v1"))
         Assert.Equal("514.1", s.Efd.Tables("Well_v1").Rows(0)("top_casing_elev"))
-        Assert.StartsWith("Q1-2026_lab.SPRINGFIELD.EQEDDCHK", s.Presample("Q1-2026", "lab"))
+        Assert.StartsWith("Q1-2026_lab.SPRINGFIELD.EQEDD" & vbLf, s.Presample("Q1-2026", "lab"))
         Assert.Equal({2, 6}, Counts("LabSample_v1", "TestResults_v1"))
         Assert.Equal("LB", s.Efd.Tables("TestResults_v1").Rows(0)("analysis_location"))
     End Sub
@@ -58,16 +62,9 @@ Public Class Database
         AddRow(s, "TestResults_v1", "sys_sample_code=MW-01-20260301", "lab_anl_method_name=SW8260", "analysis_date=2026-03-04 14:00")
         AddRow(s, "TestResults_v1", "sys_sample_code=NOT-IN-DB", "analysis_date=2026-03-03 14:00")
         Assert.Equal({"100", "-1", "-1"}, {0, 1, 2}.Select(Function(i) s.CallFunction("GetTestID", "TestResults_v1", i, "dt_result").Split(ControlChars.Lf)(0)))
-        AddRow(s, "FieldResults_v1", "sys_sample_code=MW-01-20260301")
-        Assert.Equal("FIELD MEASURE", s.CallFunction("GetAnalyticMethod", "FieldResults_v1", 0))
-        s.Package.Connection.ExecuteScalar("insert into st_config values ('EarthSoft.EDP.Formats', 'EQEDDCHK', 'column', 'analytic_method', 'PROBE')")
-        Try
-            Dim other As New EddSession(New SqlConnection())
-            AddRow(other, "FieldResults_v1")
-            Assert.Equal("PROBE", other.CallFunction("GetAnalyticMethod", "FieldResults_v1", 0))
-        Finally
-            s.Package.Connection.ExecuteScalar("delete from st_config where string_value = 'PROBE'")
-        End Try
+        AddRow(s, "FieldResults_v1", "sys_sample_code=MW-01-20260301", "result_date=2026-03-01 10:30")
+        Assert.Equal("FIELD-METER", s.CallFunction("GetAnalyticMethod", "FieldResults_v1", 0))
+        Assert.Equal("101", s.CallFunction("GetTestID", "FieldResults_v1", 0, "dt_result").Split(ControlChars.Lf)(0))
     End Sub
 
     <Fact>

@@ -30,7 +30,7 @@ Public Class Grid
     <InlineData("TestResultsQC_v1", "lab_qualifiers", "reportable_result")>
     <InlineData("TestResultsQC_v1", "reporting_detection_limit", "detect_flag")>
     <InlineData("TestResultsQC_v1", "analysis_location", "lab_name_code qc_level lab_sample_id lab_matrix_code dilution_factor")>
-    <InlineData("TestResultsQC_v1", "cas_rn", "")>
+    <InlineData("TestResultsQC_v1", "cas_rn", "result_value detect_flag")>
     <InlineData("FieldResults_v1", "qualifier", "result_value")>
     <InlineData("FieldSample_v1", "sample_type_code", "sys_loc_code parent_sample_code")>
     <InlineData("LabSample_v1", "sys_sample_code", "sample_date sys_loc_code")>

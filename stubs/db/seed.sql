@@ -17,4 +17,4 @@ insert into rt_mth_anl_group_member values ('FIELD-PARAMS', 'PH'), ('FIELD-PARAM
 insert into rt_analyte values ('PH', 'pH'), ('COND', 'Specific conductance'), ('71-43-2', 'Benzene'), ('108-88-3', 'Toluene');
 insert into dt_task values (1, 'Q1-2026', 'First quarter groundwater sampling', '2026-03-15', '2026-03-31');
 insert into dt_lithology values (1, 'MW-01', 0, 5, 'Silty sand', 'QAL'), (1, 'MW-01', 5, 20, 'Clay', 'TBF');
-insert into dt_test values (1, 100, 1, 'SW8260', '2026-03-03 14:00', 'T', 'INITIAL');
+insert into dt_test values (1, 100, 1, 'SW8260', '2026-03-03 14:00', 'T', 'INITIAL'), (1, 101, 1, 'FIELD-METER', '2026-03-01 10:30', 'N', 'INITIAL');
