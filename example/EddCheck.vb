@@ -24,12 +24,14 @@ Public Class EddSession
         Return Handler.Open(file, Efd, If(table, IO.Path.GetFileName(file).Split("."c)(0)))
     End Function
 
-    ''' <summary>A grid edit of one cell (empty text is DBNull), then the handler's refresh.</summary>
-    Public Sub SetCell(table As String, row As Integer, column As String, value As String)
+    ''' <summary>A grid edit of one cell (empty text is DBNull), then the handler's refresh; then the rows it changed.</summary>
+    Public Function SetCell(table As String, row As Integer, column As String, value As String) As String
         Dim cell As New GridCell(New GridRow(Efd.Tables(table).Rows(row)), column)
+        Efd.AcceptChanges()
         cell.Value = If(String.IsNullOrEmpty(value), DBNull.Value, CObj(value))
         Handler.Grid_AfterCellUpdate(host, New CellEventArgs(cell), host)
-    End Sub
+        Return Changes(Efd)
+    End Function
 
     ''' <summary>The cell button of a Files_v1 row: the handler's open-file dialog; then the row it filled.</summary>
     Public Function Attach(row As Integer) As String
@@ -102,8 +104,13 @@ Public Class EddCheck
             Try
                 Select Case If(words.Length > 0, words(0), "")
                     Case "set"
-                        session.SetCell(words(1), CInt(words(2)), words(3), String.Join(" ", words.Skip(4)))
+                        Console.WriteLine(session.SetCell(words(1), CInt(words(2)), words(3), String.Join(" ", words.Skip(4))))
                         Console.WriteLine(session.Errors())
+                    Case "on"
+                        session.Err.SetStatus(CType(CInt(words(1)), EddErrors), EddError.ErrorStatus.ON)
+                        Console.WriteLine(session.Errors())
+                    Case "log"
+                        session.Handler.WriteToFile(String.Join(" ", words.Skip(1)))
                     Case "attach"
                         Console.WriteLine(session.Attach(CInt(words(1))))
                         Console.WriteLine(session.Errors())
@@ -113,7 +120,7 @@ Public Class EddCheck
                     Case "call"
                         Console.WriteLine(session.CallFunction(words(1), words(2), CInt(words(3)), words.ElementAtOrDefault(4)))
                     Case Else
-                        Console.Error.WriteLine("commands: set TABLE ROW COLUMN [VALUE] | attach ROW | presample TASK field|lab | call FUNCTION TABLE ROW [TARGET]")
+                        Console.Error.WriteLine("commands: set TABLE ROW COLUMN [VALUE] | on CODE | log TEXT | attach ROW | presample TASK field|lab | call FUNCTION TABLE ROW [TARGET]")
                 End Select
             Catch ex As Exception
                 Console.Error.WriteLine(ex.GetBaseException().Message)

@@ -8,6 +8,9 @@ for a in "$@"; do if [ -e "$a" ]; then args+=("$(realpath "$a")"); else args+=("
 cd "$(dirname "$0")/.."
 [ ${#args[@]} -gt 0 ] || args=(example/sample.xml)
 bash stubs/db/start.sh >/dev/null
+# WriteToFile's share (\\fileserver.example\...) can't be had; under MONO_IOMAP=all its path
+# resolves to this local directory, which stands in for it.
+mkdir -p /fileserver.example/departments/IT/EquisCustomLogs
 dotnet build example/EddCheck.vbproj -nologo -v q >/dev/null
 if [ -z "$DISPLAY" ]; then
   Xvfb :99 >/dev/null 2>&1 & xvfb=$!
