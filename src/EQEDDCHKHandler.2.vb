@@ -789,10 +789,6 @@ Partial Public Class EQEDDCHKHandler
                     ' locale.
                     AddError(e.Row, e.Row.Table.Columns("result_value"), EddErrors.ResultValueNotNumeric)
 
-                Else
-
-                    RemoveError(e.Row, e.Row.Table.Columns("result_value"), EddErrors.ResultValueMissing)
-
                 End If
 
             Else
@@ -801,10 +797,6 @@ Partial Public Class EQEDDCHKHandler
 
                     AddError(e.Row, e.Row.Table.Columns("result_value"), EddErrors.ResultValueNotNumeric)
 
-                Else
-
-                    RemoveError(e.Row, e.Row.Table.Columns("result_value"), EddErrors.ResultValueMissing)
-
                 End If
             End If
         Else
@@ -812,10 +804,6 @@ Partial Public Class EQEDDCHKHandler
             If Not currentRow.IsNull("result_value") AndAlso Not Decimal.TryParse(CStr(currentRow("result_value")), resultValue) Then
 
                 AddError(e.Row, e.Row.Table.Columns("result_value"), EddErrors.ResultValueNotNumeric)
-
-            Else
-
-                RemoveError(e.Row, e.Row.Table.Columns("result_value"), EddErrors.ResultValueMissing)
 
             End If
 
