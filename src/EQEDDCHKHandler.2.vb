@@ -769,7 +769,7 @@ Partial Public Class EQEDDCHKHandler
     Private Sub ERR29(ByVal e As DataColumnChangeEventArgs)
 
         Dim currentRow As DataRow = e.Row
-        Dim resultValue As Decimal
+        Dim resultValue As Double
         ' Only a row whose cas_rn is something other than PAINT reports a missing result_value.
         ' The other branches check only a value that is present.
         RemoveError(e.Row, e.Row.Table.Columns("result_value"), EddErrors.ResultValueMissing)
@@ -782,18 +782,15 @@ Partial Public Class EQEDDCHKHandler
 
                     AddError(e.Row, e.Row.Table.Columns("result_value"), EddErrors.ResultValueMissing)
 
-                ElseIf Not Decimal.TryParse(CStr(currentRow("result_value")), resultValue) Then
+                ElseIf Not Double.TryParse(CStr(currentRow("result_value")), resultValue) Then
 
-                    ' Decimal.TryParse uses the current culture and rejects exponents. "1.5E-3" is
-                    ' reported as not numeric, and the decimal separator follows the machine
-                    ' locale.
                     AddError(e.Row, e.Row.Table.Columns("result_value"), EddErrors.ResultValueNotNumeric)
 
                 End If
 
             Else
 
-                If Not currentRow.IsNull("result_value") AndAlso Not Decimal.TryParse(CStr(currentRow("result_value")), resultValue) Then
+                If Not currentRow.IsNull("result_value") AndAlso Not Double.TryParse(CStr(currentRow("result_value")), resultValue) Then
 
                     AddError(e.Row, e.Row.Table.Columns("result_value"), EddErrors.ResultValueNotNumeric)
 
@@ -801,7 +798,7 @@ Partial Public Class EQEDDCHKHandler
             End If
         Else
 
-            If Not currentRow.IsNull("result_value") AndAlso Not Decimal.TryParse(CStr(currentRow("result_value")), resultValue) Then
+            If Not currentRow.IsNull("result_value") AndAlso Not Double.TryParse(CStr(currentRow("result_value")), resultValue) Then
 
                 AddError(e.Row, e.Row.Table.Columns("result_value"), EddErrors.ResultValueNotNumeric)
 

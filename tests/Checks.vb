@@ -52,7 +52,7 @@ Public Class Checks
         Assert.Equal({CInt(EddErrors.ResultValueMissing)}, codes())
         row("result_value") = "abc"
         Assert.Equal({CInt(EddErrors.ResultValueNotNumeric)}, codes())
-        row("result_value") = "2.5"
+        row("result_value") = "1.5E-3"
         Assert.Empty(codes())
     End Sub
 
