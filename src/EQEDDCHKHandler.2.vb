@@ -161,7 +161,7 @@ Partial Public Class EQEDDCHKHandler
           AndAlso (Not dtab.IsNull("sys_loc_code")) _
           AndAlso (Not dtab.IsNull("sample_date")) _
           AndAlso Efd.Tables.Contains("SampleSPM_v1") _
-          AndAlso Efd.Tables("SampleSPM_v1").Select(String.Format("sys_sample_code='{0}'", dtab("sys_sample_code").ToString())).Length = 0 _
+          AndAlso Efd.Tables("SampleSPM_v1").Select(String.Format("sys_sample_code='{0}'", dtab("sys_sample_code").ToString().Replace("'", "''"))).Length = 0 _
           AndAlso Date.TryParse(dtab.Item("sample_date").ToString, currentDate) Then 'condition added to allow sys_sample_code recalculation from excel for entities with added samples
 
             dtab.Item("sys_sample_code") = String.Format("{0}_{1}", _

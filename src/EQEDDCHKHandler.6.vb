@@ -182,7 +182,7 @@ Partial Public Class EQEDDCHKHandler
         ElseIf targetRow.Table.Columns.Contains("sys_sample_code") Then
             targetRow.Item("sys_sample_code") = eddRow.Item("geo_sample_code")
         End If
-        Return eddRow.Item("liquid_limit")
+        Return If(eddRow.IsNull("liquid_limit"), Nothing, CStr(eddRow.Item("liquid_limit")))
     End Function
 
 

@@ -43,8 +43,8 @@ Partial Public Class EQEDDCHKHandler
 
     ''' <summary>
     ''' Placeholders take positions 0, 1, 2, 3 and 5 of the TestBatch row's ItemArray, so the column
-    ''' order of TestBatch_v1 must line up with these names. Values go into the filter as they are,
-    ''' inside single quotes.
+    ''' order of TestBatch_v1 must line up with these names. Values go into the filter inside single
+    ''' quotes, with their own apostrophes doubled.
     ''' </summary>
     Const TEST_CRITERIA As String = "sys_sample_code = '{0}' AND lab_anl_method_name = '{1}' AND analysis_date = '{2}' AND total_or_dissolved = '{3}' AND test_type = '{5}'"
 
@@ -470,6 +470,7 @@ Partial Public Class EQEDDCHKHandler
             ' A match in either the result table or the QC result table clears TEST_65_ERR. No
             ' match in both sets it. Each row change re-runs the check, so an edit can clear an
             ' earlier error.
+            testCriteria = String.Format(TEST_CRITERIA, e.Row.ItemArray.Select(Function(v) v.ToString.Replace("'", "''")).ToArray())
             If TestResults_v1.Select(testCriteria).Length > 0 OrElse TestResultsQC_v1.Select(testCriteria).Length > 0 Then
                 Me.RemoveError(e.Row, EddErrors.TEST_65_ERR)
             Else

@@ -71,6 +71,8 @@ Public Class Database
     Public Sub LiquidLimitLinksTheNewestSample()
         AddRow(s, "Lithology_v1", "geo_sample_code=G1", "liquid_limit=41")
         Assert.Equal({"41", "dt_atterberg: sample_id=2"}, s.CallFunction("GetLiquidLimit", "Lithology_v1", 0, "dt_atterberg").Split(ControlChars.Lf))
+        AddRow(s, "Lithology_v1", "geo_sample_code=G2")
+        Assert.Equal("(null)", s.CallFunction("GetLiquidLimit", "Lithology_v1", 1, "dt_atterberg").Split(ControlChars.Lf)(0))
     End Sub
 End Class
 
