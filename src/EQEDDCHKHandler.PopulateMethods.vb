@@ -450,7 +450,6 @@ Partial Public Class EQEDDCHKHandler
         Try
             Dim ext As String = System.IO.Path.GetExtension(filename).ToLower
             If ext = ".xls" OrElse ext = ".xlsx" Then
-                Dim inputFile As String = filename.ToLower
                 Result = IO.ExcelFile.LoadWorkbook(filename, Efd)
             ElseIf ext = ".xml" Then
                 Result = IO.XmlFile.LoadFile(filename, Efd)

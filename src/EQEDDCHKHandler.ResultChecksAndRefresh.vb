@@ -23,13 +23,13 @@ Partial Public Class EQEDDCHKHandler
                 strTest = .Item("interpreted_qualifiers").ToString
                 ' Trailing spaces are ignored, so "J, " still counts as ending with a comma.
                 If strTest.Trim.EndsWith(",") Then
-                    AddError(e.Row, e.Row.Table.Columns("interpreted_qualifiers"), 56)
+                    AddError(e.Row, e.Row.Table.Columns("interpreted_qualifiers"), EddErrors.QUALIFIERS_56_ERR)
                 Else
-                    RemoveError(e.Row, e.Row.Table.Columns("interpreted_qualifiers"), 56)
+                    RemoveError(e.Row, e.Row.Table.Columns("interpreted_qualifiers"), EddErrors.QUALIFIERS_56_ERR)
                 End If
             Else
                 ' A cleared cell removes any error left over from an earlier value.
-                RemoveError(e.Row, e.Row.Table.Columns("interpreted_qualifiers"), 56)
+                RemoveError(e.Row, e.Row.Table.Columns("interpreted_qualifiers"), EddErrors.QUALIFIERS_56_ERR)
             End If
         End With
     End Sub
@@ -43,12 +43,12 @@ Partial Public Class EQEDDCHKHandler
                 Dim strTest As String
                 strTest = .Item("lab_qualifiers").ToString
                 If strTest.Trim.EndsWith(",") Then
-                    AddError(e.Row, e.Row.Table.Columns("lab_qualifiers"), 57)
+                    AddError(e.Row, e.Row.Table.Columns("lab_qualifiers"), EddErrors.QUALIFIERS_57_ERR)
                 Else
-                    RemoveError(e.Row, e.Row.Table.Columns("lab_qualifiers"), 57)
+                    RemoveError(e.Row, e.Row.Table.Columns("lab_qualifiers"), EddErrors.QUALIFIERS_57_ERR)
                 End If
             Else
-                RemoveError(e.Row, e.Row.Table.Columns("lab_qualifiers"), 57)
+                RemoveError(e.Row, e.Row.Table.Columns("lab_qualifiers"), EddErrors.QUALIFIERS_57_ERR)
             End If
         End With
     End Sub
@@ -71,15 +71,15 @@ Partial Public Class EQEDDCHKHandler
                     ' so raises the error. Contains is case-sensitive even under Option Compare
                     ' Text.
                     If strTest1 = Nothing Or Not strTest1.Trim.Contains("SW5035") Then
-                        AddError(e.Row, e.Row.Table.Columns("dilution_factor"), 58)
+                        AddError(e.Row, e.Row.Table.Columns("dilution_factor"), EddErrors.RESULT_58_ERR)
                     Else
-                        RemoveError(e.Row, e.Row.Table.Columns("dilution_factor"), 58)
+                        RemoveError(e.Row, e.Row.Table.Columns("dilution_factor"), EddErrors.RESULT_58_ERR)
                     End If
                 Else
-                    RemoveError(e.Row, e.Row.Table.Columns("dilution_factor"), 58)
+                    RemoveError(e.Row, e.Row.Table.Columns("dilution_factor"), EddErrors.RESULT_58_ERR)
                 End If
             Else
-                RemoveError(e.Row, e.Row.Table.Columns("dilution_factor"), 58)
+                RemoveError(e.Row, e.Row.Table.Columns("dilution_factor"), EddErrors.RESULT_58_ERR)
             End If
         End With
     End Sub
@@ -105,9 +105,9 @@ Partial Public Class EQEDDCHKHandler
                 ' parameter table or action level list is empty, a required cell is null, or
                 ' result_value is not numeric. TryParse runs only when the rest of the guard is
                 ' False, which is exactly when the Else branch needs resultValue filled.
-                If Not (CType(Efd.package, DataSet).Tables.Contains("dt_action_level_parameter") AndAlso CType(Efd.package, DataSet).Tables.Contains("rt_unit_conversion_factor") AndAlso CType(Efd.package, DataSet).Tables("dt_action_level_parameter").Rows.Count <> 0 AndAlso actionLevelsList.Count <> 0 AndAlso
+                If Not (Efd.package.Tables.Contains("dt_action_level_parameter") AndAlso Efd.package.Tables.Contains("rt_unit_conversion_factor") AndAlso Efd.package.Tables("dt_action_level_parameter").Rows.Count <> 0 AndAlso actionLevelsList.Count <> 0 AndAlso
                     Not .IsNull("cas_rn") AndAlso Not .IsNull("result_value") AndAlso Not .IsNull("result_unit") AndAlso Not .IsNull("sample_matrix_code")) OrElse Not Double.TryParse(.Item("result_value").ToString, resultValue) Then
-                    RemoveError(e.Row, e.Row.Table.Columns("result_value"), 13)
+                    RemoveError(e.Row, e.Row.Table.Columns("result_value"), EddErrors.ERR13)
                 Else
                     paramCode = .Item("cas_rn").ToString.Trim
                     reportedUnit = .Item("result_unit").ToString.Trim
@@ -142,7 +142,7 @@ Partial Public Class EQEDDCHKHandler
                     ' A row whose location has no action level is not checked, so any earlier
                     ' error 13 is cleared.
                     If action_level_code = String.Empty Then
-                        RemoveError(e.Row, e.Row.Table.Columns("result_value"), 13)
+                        RemoveError(e.Row, e.Row.Table.Columns("result_value"), EddErrors.ERR13)
                         Exit Sub
                     End If
 
@@ -158,19 +158,19 @@ Partial Public Class EQEDDCHKHandler
                     ' warning bound.
                     qryFilter = String.Format("param_code='{0}' and action_level_code='{1}' and (warning_level is not null or warning_level_min is not null) and unit is not null and LEN(unit) > 0 and analytic_method='{2}' and fraction='N' and matrix='{3}'", paramCode.Replace("'", "''"), action_level_code.Replace("'", "''"), analyticMethod, .Item("sample_matrix_code").ToString.Replace("'", "''"))
 
-                    warningLevelRow = CType(Efd.package, DataSet).Tables("dt_action_level_parameter").Select(qryFilter)
+                    warningLevelRow = Efd.package.Tables("dt_action_level_parameter").Select(qryFilter)
                     If warningLevelRow.Length > 0 Then
                         ' Only the first matching action level row is used. The conversion below
                         ' runs only when its unit differs from the reported unit.
                         If reportedUnit.ToLower <> warningLevelRow(0).Item("unit").ToString.ToLower Then
                             qryFilter = String.Format("reported_unit='{0}' and target_unit='{1}'", reportedUnit.Replace("'", "''"), warningLevelRow(0).Item("unit").ToString.Replace("'", "''"))
-                            Dim conversionRows() As DataRow = CType(Efd.package, DataSet).Tables("rt_unit_conversion_factor").Select(qryFilter)
+                            Dim conversionRows() As DataRow = Efd.package.Tables("rt_unit_conversion_factor").Select(qryFilter)
 
                             ' With no conversion path the units cannot be compared, so the check
                             ' passes instead of reporting.
                             If conversionRows.Length <= 0 Then
                                 ''no conversion
-                                RemoveError(e.Row, e.Row.Table.Columns("result_value"), 13)
+                                RemoveError(e.Row, e.Row.Table.Columns("result_value"), EddErrors.ERR13)
                                 Exit Sub
                             End If
 
@@ -186,37 +186,37 @@ Partial Public Class EQEDDCHKHandler
                             Dim warningLevelMax As Double = Double.Parse(warningLevelRow(0).Item("warning_level").ToString)
                             Dim warningLevelMin As Double = Double.Parse(warningLevelRow(0).Item("warning_level_min").ToString)
                             If resultValue <= warningLevelMax AndAlso resultValue >= warningLevelMin Then
-                                RemoveError(e.Row, e.Row.Table.Columns("result_value"), 13)
+                                RemoveError(e.Row, e.Row.Table.Columns("result_value"), EddErrors.ERR13)
                                 Exit Sub
                             End If
                         ElseIf Not warningLevelRow(0).IsNull("warning_level") Then
                             Dim warningLevel As Double = Double.Parse(warningLevelRow(0).Item("warning_level").ToString)
                             If resultValue <= warningLevel Then
-                                RemoveError(e.Row, e.Row.Table.Columns("result_value"), 13)
+                                RemoveError(e.Row, e.Row.Table.Columns("result_value"), EddErrors.ERR13)
                                 Exit Sub
                             End If
                         ElseIf Not warningLevelRow(0).IsNull("warning_level_min") Then
                             Dim warningLevelMin As Double = Double.Parse(warningLevelRow(0).Item("warning_level_min").ToString)
                             If resultValue >= warningLevelMin Then
-                                RemoveError(e.Row, e.Row.Table.Columns("result_value"), 13)
+                                RemoveError(e.Row, e.Row.Table.Columns("result_value"), EddErrors.ERR13)
                                 Exit Sub
                             End If
                         Else
-                            RemoveError(e.Row, e.Row.Table.Columns("result_value"), 13)
+                            RemoveError(e.Row, e.Row.Table.Columns("result_value"), EddErrors.ERR13)
                             Exit Sub
                         End If
 
                         ' This is reached only when the value falls outside every bound present on
                         ' the row.
-                        AddError(e.Row, e.Row.Table.Columns("result_value"), 13)
+                        AddError(e.Row, e.Row.Table.Columns("result_value"), EddErrors.ERR13)
                     Else
-                        RemoveError(e.Row, e.Row.Table.Columns("result_value"), 13)
+                        RemoveError(e.Row, e.Row.Table.Columns("result_value"), EddErrors.ERR13)
                     End If
                 End If
             Catch ex As Exception
                 ' Any failure, such as an unparsable conversion factor or warning level, clears
                 ' error 13 rather than reporting it.
-                RemoveError(e.Row, e.Row.Table.Columns("result_value"), 13)
+                RemoveError(e.Row, e.Row.Table.Columns("result_value"), EddErrors.ERR13)
             End Try
         End With
     End Sub
@@ -234,11 +234,11 @@ Partial Public Class EQEDDCHKHandler
                 ' ">"/">" pairing with a quantitation limit applies. Any value in result_value
                 ' clears it.
                 If Not (.IsNull("result_value")) OrElse (.IsNull("result_value") AndAlso Not .IsNull("quantitation_limit") AndAlso .Item("qualifier").ToString.ToUpper = "<" AndAlso .Item("detect_flag").ToString.ToUpper = "N") Then
-                    RemoveError(e.Row, e.Row.Table.Columns("result_value"), 15)
+                    RemoveError(e.Row, e.Row.Table.Columns("result_value"), EddErrors.ERR15)
                 ElseIf Not (.IsNull("result_value")) OrElse (.IsNull("result_value") AndAlso Not .IsNull("quantitation_limit") AndAlso .Item("qualifier").ToString.ToUpper = ">" AndAlso .Item("detect_flag").ToString.ToUpper = ">") Then
-                    RemoveError(e.Row, e.Row.Table.Columns("result_value"), 15)
+                    RemoveError(e.Row, e.Row.Table.Columns("result_value"), EddErrors.ERR15)
                 Else
-                    AddError(e.Row, e.Row.Table.Columns("result_value"), 15)
+                    AddError(e.Row, e.Row.Table.Columns("result_value"), EddErrors.ERR15)
                 End If
             End If
         End With

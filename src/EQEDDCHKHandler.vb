@@ -75,9 +75,9 @@ Partial Public Class EQEDDCHKHandler
         ' Keyed on sys_sample_code, so each sample code holds one row. Adding the same code again
         ' raises a ConstraintException.
         With _dbSamples
-            .Columns.Add("sys_sample_code", "STRING".GetType)
+            .Columns.Add("sys_sample_code", GetType(String))
             .Columns.Add("sample_date", GetType(DateTime))
-            .Columns.Add("sys_loc_code", "STRING".GetType)
+            .Columns.Add("sys_loc_code", GetType(String))
             .PrimaryKey = New DataColumn() {.Columns("sys_sample_code")}
         End With
 
