@@ -105,28 +105,28 @@ Partial Public Class EQEDDCHKHandler
     '-----------------------------------------------------------------------------
     Private Sub ERR03(ByVal e As DataColumnChangeEventArgs)
 
-        Dim dtab As DataRow = e.Row
+        Dim currentRow As DataRow = e.Row
 
         Dim currentDepth As Double
         Dim currentElev As Double
 
-        If dtab.Item("water_level_depth").ToString.Length > 0 AndAlso _
-           dtab.Item("historical_reference_elev").ToString.Length > 0 AndAlso _
-           Double.TryParse(dtab.Item("historical_reference_elev").ToString, currentElev) AndAlso _
-           Double.TryParse(dtab.Item("water_level_depth").ToString, currentDepth) Then
+        If currentRow.Item("water_level_depth").ToString.Length > 0 AndAlso _
+           currentRow.Item("historical_reference_elev").ToString.Length > 0 AndAlso _
+           Double.TryParse(currentRow.Item("historical_reference_elev").ToString, currentElev) AndAlso _
+           Double.TryParse(currentRow.Item("water_level_depth").ToString, currentDepth) Then
 
             ' The elevation is the reference elevation minus the depth: 100.50 with a depth of
             ' 12.25 gives 88.25. Both values must parse as Double; otherwise the derived value is
             ' blanked.
-            dtab.Item("water_level_elev") = currentElev - currentDepth
+            currentRow.Item("water_level_elev") = currentElev - currentDepth
 
         Else
 
-            dtab.Item("water_level_elev") = String.Empty
+            currentRow.Item("water_level_elev") = String.Empty
 
         End If
 
-        dtab = Nothing
+        currentRow = Nothing
 
     End Sub
 
@@ -136,41 +136,41 @@ Partial Public Class EQEDDCHKHandler
     '-----------------------------------------------------------------------------
     Private Sub ERR04(ByVal e As DataColumnChangeEventArgs)
 
-        Dim dtab As DataRow = e.Row
+        Dim currentRow As DataRow = e.Row
 
         Dim currentDate As DateTime
 
         ' When both flags are set no code is derived, even for an empty sys_sample_code.
         If IsLoading AndAlso IsEdge Then
             ' skip this step
-        ElseIf dtab.Item("sys_sample_code").ToString.Length = 0 AndAlso _
-               dtab.Item("sys_loc_code").ToString.Length > 0 AndAlso _
-               dtab.Item("sample_date").ToString.Length > 0 AndAlso _
-               Date.TryParse(dtab.Item("sample_date").ToString, currentDate) Then
+        ElseIf currentRow.Item("sys_sample_code").ToString.Length = 0 AndAlso _
+               currentRow.Item("sys_loc_code").ToString.Length > 0 AndAlso _
+               currentRow.Item("sample_date").ToString.Length > 0 AndAlso _
+               Date.TryParse(currentRow.Item("sample_date").ToString, currentDate) Then
 
             ' Twelve digits follow the underscore, year through minute, and seconds are dropped. A
             ' location MW-01 sampled at 09:05 gives MW-01_ followed by the eight-digit day and
             ' 0905. Two samples at one location within the same minute therefore derive the same
             ' code. This branch only fills an empty sys_sample_code.
-            dtab.Item("sys_sample_code") = String.Format("{0}_{1}", _
-                                                         dtab.Item("sys_loc_code"), _
+            currentRow.Item("sys_sample_code") = String.Format("{0}_{1}", _
+                                                         currentRow.Item("sys_loc_code"), _
                                                          currentDate.ToString("yyyyMMddHHmm"))
 
         ElseIf IsEdge _
-          AndAlso (Not dtab.IsNull("sys_sample_code")) _
-          AndAlso (Not dtab.IsNull("sys_loc_code")) _
-          AndAlso (Not dtab.IsNull("sample_date")) _
+          AndAlso (Not currentRow.IsNull("sys_sample_code")) _
+          AndAlso (Not currentRow.IsNull("sys_loc_code")) _
+          AndAlso (Not currentRow.IsNull("sample_date")) _
           AndAlso Efd.Tables.Contains("SampleSPM_v1") _
-          AndAlso Efd.Tables("SampleSPM_v1").Select(String.Format("sys_sample_code='{0}'", dtab("sys_sample_code").ToString().Replace("'", "''"))).Length = 0 _
-          AndAlso Date.TryParse(dtab.Item("sample_date").ToString, currentDate) Then 'condition added to allow sys_sample_code recalculation from excel for entities with added samples
+          AndAlso Efd.Tables("SampleSPM_v1").Select(String.Format("sys_sample_code='{0}'", currentRow("sys_sample_code").ToString().Replace("'", "''"))).Length = 0 _
+          AndAlso Date.TryParse(currentRow.Item("sample_date").ToString, currentDate) Then 'condition added to allow sys_sample_code recalculation from excel for entities with added samples
 
-            dtab.Item("sys_sample_code") = String.Format("{0}_{1}", _
-                                                         dtab.Item("sys_loc_code"), _
+            currentRow.Item("sys_sample_code") = String.Format("{0}_{1}", _
+                                                         currentRow.Item("sys_loc_code"), _
                                                          currentDate.ToString("yyyyMMddHHmm"))
 
         End If
 
-        dtab = Nothing
+        currentRow = Nothing
 
     End Sub
 
@@ -299,9 +299,9 @@ Partial Public Class EQEDDCHKHandler
            Not currentRow.IsNull("sys_sample_code") AndAlso _
            Not currentRow.IsNull("sample_date") Then
 
-            Dim dtmp As DateTime
+            Dim sampleDate As DateTime
 
-            If DateTime.TryParse(currentRow("sample_date").ToString, dtmp) Then
+            If DateTime.TryParse(currentRow("sample_date").ToString, sampleDate) Then
                 Dim sampleTypeClassRows() As DataRow
                 sampleTypeClassRows = Efd.package.Tables("rt_sample_type").Select(String.Format("sample_type_code='{0}'", currentRow("sample_type_code").ToString.Replace("'", "''")))
                 ' Sample types classed LQ, and codes missing from rt_sample_type, are not matched
@@ -322,7 +322,7 @@ Partial Public Class EQEDDCHKHandler
                     RemoveError(e.Row, e.Row.Table.Columns("sys_sample_code"), EddErrors.InvalidSampleCode)
                     ' Only the calendar day is compared, so a different time on the same day
                     ' passes.
-                    If (Not row("sample_date") Is DBNull.Value AndAlso dtmp.Date.CompareTo(CDate(row("sample_date").ToString).Date) = 0) Then
+                    If (Not row("sample_date") Is DBNull.Value AndAlso sampleDate.Date.CompareTo(CDate(row("sample_date").ToString).Date) = 0) Then
                         RemoveError(e.Row, e.Row.Table.Columns("sample_date"), EddErrors.InvalidSampleDate)
                     Else
                         AddError(e.Row, e.Row.Table.Columns("sample_date"), EddErrors.InvalidSampleDate)
@@ -350,7 +350,7 @@ Partial Public Class EQEDDCHKHandler
                     ' Values are added by position, so _dbSamples must hold sys_sample_code,
                     ' sample_date and sys_loc_code in that order.
                     _dbSamples.Rows.Add(sys_sample_code, dbSampleDate, dbSysLocCode) 'add to the cache to save the db hit
-                    If (dbSampleDate IsNot DBNull.Value AndAlso dtmp.Date.CompareTo(CDate(dbSampleDate).Date) = 0) Then
+                    If (dbSampleDate IsNot DBNull.Value AndAlso sampleDate.Date.CompareTo(CDate(dbSampleDate).Date) = 0) Then
                         RemoveError(e.Row, e.Row.Table.Columns("sample_date"), EddErrors.InvalidSampleDate)
                     Else
                         AddError(e.Row, e.Row.Table.Columns("sample_date"), EddErrors.InvalidSampleDate)
@@ -628,14 +628,14 @@ Partial Public Class EQEDDCHKHandler
     '---------------------------------------------------------------------------
     Private Sub ERR28(ByVal e As DataColumnChangeEventArgs)
 
-        Dim dtab As DataRow = e.Row
+        Dim currentRow As DataRow = e.Row
 
         ' Without a database connection nothing can be verified, so all mismatch errors are
         ' cleared.
         If Not Efd.package.Connection Is Nothing AndAlso _
-           Not dtab.IsNull("Sys_Sample_Code") Then
+           Not currentRow.IsNull("Sys_Sample_Code") Then
 
-            Dim sys_sample_code As String = dtab("sys_sample_code").ToString.ToUpper()
+            Dim sys_sample_code As String = currentRow("sys_sample_code").ToString.ToUpper()
             ' cachedSamples is keyed by the uppercased code, so Find must be given the uppercased
             ' value.
             Dim cacheSample As DataRow = cachedSamples.Rows.Find(sys_sample_code)
@@ -650,8 +650,8 @@ Partial Public Class EQEDDCHKHandler
                     RemoveError(e.Row, e.Row.Table.Columns("sys_sample_code"), EddErrors.SampleCodeMismatch)
                     'check dates
                     If Not cacheSample.IsNull("sample_date") AndAlso _
-                       Not dtab.IsNull("sample_date") AndAlso _
-                       IsDate(dtab("sample_date")) AndAlso _
+                       Not currentRow.IsNull("sample_date") AndAlso _
+                       IsDate(currentRow("sample_date")) AndAlso _
                        CDate(cacheSample("sample_date")).CompareTo(GetSampleDate(e.Row)) <> 0 Then
 
                         ' The stored date and GetSampleDate are compared as whole DateTime values,
@@ -665,8 +665,8 @@ Partial Public Class EQEDDCHKHandler
                     End If
 
                     'check type
-                    If Not dtab.IsNull("sample_type_code") AndAlso _
-                       dtab("sample_type_code").ToString.ToUpper <>
+                    If Not currentRow.IsNull("sample_type_code") AndAlso _
+                       currentRow("sample_type_code").ToString.ToUpper <>
                        cacheSample("sample_type_code").ToString Then
 
                         AddError(e.Row, e.Row.Table.Columns("sample_type_code"), EddErrors.SampleCodeMismatch)
@@ -709,8 +709,8 @@ Partial Public Class EQEDDCHKHandler
                     cachedSamples.Rows.Add(row.ItemArray)
                     'check dates
                     If Not row.IsNull("sample_date") AndAlso _
-                       Not dtab.IsNull("sample_date") AndAlso _
-                       IsDate(dtab("sample_date")) AndAlso _
+                       Not currentRow.IsNull("sample_date") AndAlso _
+                       IsDate(currentRow("sample_date")) AndAlso _
                        CDate(row("sample_date")).CompareTo(GetSampleDate(e.Row)) <> 0 Then
 
                         AddError(e.Row, e.Row.Table.Columns("sample_date"), EddErrors.SampleCodeMismatch)
@@ -722,8 +722,8 @@ Partial Public Class EQEDDCHKHandler
                     End If
 
                     'check type
-                    If Not dtab.IsNull("sample_type_code") AndAlso _
-                       dtab("sample_type_code").ToString.ToUpper <>
+                    If Not currentRow.IsNull("sample_type_code") AndAlso _
+                       currentRow("sample_type_code").ToString.ToUpper <>
                        row("sample_type").ToString Then
 
                         AddError(e.Row, e.Row.Table.Columns("sample_type_code"), EddErrors.SampleCodeMismatch)
@@ -744,7 +744,7 @@ Partial Public Class EQEDDCHKHandler
                     ' query.
                     RemoveError(e.Row, e.Row.Table.Columns("Sample_Type_Code"), EddErrors.SampleCodeMismatch)
                     'now add this entry to the cache
-                    cachedSamples.Rows.Add(New Object() {dtab("sys_sample_code").ToString.ToUpper, DBNull.Value, DBNull.Value, DBNull.Value, DBNull.Value, "no"})
+                    cachedSamples.Rows.Add(New Object() {currentRow("sys_sample_code").ToString.ToUpper, DBNull.Value, DBNull.Value, DBNull.Value, DBNull.Value, "no"})
 
                 End If
 
@@ -758,7 +758,7 @@ Partial Public Class EQEDDCHKHandler
 
         End If
 
-        dtab = Nothing
+        currentRow = Nothing
 
     End Sub
 
@@ -855,10 +855,10 @@ Partial Public Class EQEDDCHKHandler
 
         If Not currentRow.IsNull("validator_qualifiers") Then
 
-            Dim vq As String = currentRow("validator_qualifiers").ToString
+            Dim validatorQualifiers As String = currentRow("validator_qualifiers").ToString
 
             ' Trimming comes first, so "J, " counts as a trailing comma just like "J,".
-            If vq.Trim.EndsWith(",") Then
+            If validatorQualifiers.Trim.EndsWith(",") Then
 
                 AddError(e.Row, e.Row.Table.Columns("validator_qualifiers"), EddErrors.InvalidQualifierList)
 

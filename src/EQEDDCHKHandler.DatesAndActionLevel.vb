@@ -8,13 +8,13 @@ Partial Public Class EQEDDCHKHandler
     ''' </summary>
     ''' <param name="eddRow">EDD data row</param>
     Public Function GetSamplingReceiptDate(eddRow As DataRow) As DateTime
-        Dim samplingDate As Date = CDate(eddRow("sample_receipt_date"))
-        Dim samplingTime As Object = eddRow("sample_receipt_time")
+        Dim receiptDate As Date = CDate(eddRow("sample_receipt_date"))
+        Dim receiptTime As Object = eddRow("sample_receipt_time")
         ' The date is written as yyyy-MM-dd so the date part parses the same in any culture. A
         ' null time adds nothing, which gives midnight.
-        Dim str = String.Format("{0} {1}", samplingDate.ToString("yyyy-MM-dd"), samplingTime)
+        Dim receiptText = String.Format("{0} {1}", receiptDate.ToString("yyyy-MM-dd"), receiptTime)
         ' Throws FormatException if the time text cannot be parsed.
-        Return DateTime.Parse(str)
+        Return DateTime.Parse(receiptText)
     End Function
 
     ''' <summary>

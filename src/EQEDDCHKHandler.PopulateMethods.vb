@@ -38,13 +38,13 @@ Partial Public Class EQEDDCHKHandler
         Dim cells = e.cell.row.cells
         If File.Exists(filename) Then
             'file_type
-            Dim sColumn As EddColumn = Files_v1.Columns("file_type")
-            If sColumn.Lookup Is Nothing Then
+            Dim fileTypeColumn As EddColumn = Files_v1.Columns("file_type")
+            If fileTypeColumn.Lookup Is Nothing Then
                 cells.Item("file_type").value = IO.Path.GetExtension(filename)
             Else
                 ' The lookup is searched by extension including the dot, e.g. ".pdf"; with no
                 ' match the raw extension is stored.
-                Dim rows = sColumn.Lookup.FindRows(IO.Path.GetExtension(filename))
+                Dim rows = fileTypeColumn.Lookup.FindRows(IO.Path.GetExtension(filename))
                 If rows.Length > 0 Then
                     cells.Item("file_type").value = rows(0).Item("file_type")
                 Else
@@ -71,7 +71,7 @@ Partial Public Class EQEDDCHKHandler
         cells = Nothing
     End Sub
 
-#Region "TestAnalysiss"
+#Region "TestAnalysis"
     Private Structure TestAlternateKey
         Dim sample_id As Integer
         Dim analytic_method As String
@@ -365,8 +365,8 @@ Partial Public Class EQEDDCHKHandler
     Public Function GetAnalyticMethod(ByVal eddrow As DataRow) As String
         ' Static keeps the value across calls, so st_config is read at most once per handler
         ' instance and later config changes are not seen.
-        Static EmptyString As String = String.Empty
-        If EmptyString.Length = 0 Then
+        Static analyticMethod As String = String.Empty
+        If analyticMethod.Length = 0 Then
             Dim sql As String
             ' SQL Server exposes tables through INFORMATION_SCHEMA; otherwise the Oracle catalog
             ' is used, where the table name is stored in upper case.
@@ -377,23 +377,23 @@ Partial Public Class EQEDDCHKHandler
             End If
             ' With no st_config table the default method name is cached and returned.
             If Connection.ExecuteScalar(sql) Is Nothing Then
-                EmptyString = "FIELD MEASURE"
-                Return EmptyString
+                analyticMethod = "FIELD MEASURE"
+                Return analyticMethod
             End If
             ' The config key is the schema id in lower case, with quotes doubled so it stays
             ' inside the SQL literal.
-            Dim detlAnalWBObjS As String = String.Format("select string_value from st_config where lower(config_section)='earthsoft.edp.formats' and lower(config_key)='{0}' and lower(object_type)='column' and lower(object_value)='analytic_method'", Efd.Schema.Id.Replace("'", "''").ToLower)
-            Dim dt As Object = Connection.ExecuteScalar(detlAnalWBObjS)
-            If dt IsNot Nothing AndAlso dt.ToString.Length > 0 Then
-                EmptyString = dt.ToString
+            Dim configSql As String = String.Format("select string_value from st_config where lower(config_section)='earthsoft.edp.formats' and lower(config_key)='{0}' and lower(object_type)='column' and lower(object_value)='analytic_method'", Efd.Schema.Id.Replace("'", "''").ToLower)
+            Dim configValue As Object = Connection.ExecuteScalar(configSql)
+            If configValue IsNot Nothing AndAlso configValue.ToString.Length > 0 Then
+                analyticMethod = configValue.ToString
             Else
                 ' An empty or missing config value also falls back to "FIELD MEASURE", so the
                 ' cached value is never empty after the first call.
-                EmptyString = "FIELD MEASURE"
+                analyticMethod = "FIELD MEASURE"
             End If
-            Return EmptyString
+            Return analyticMethod
         Else
-            Return EmptyString
+            Return analyticMethod
         End If
     End Function
 

@@ -19,10 +19,10 @@ Partial Public Class EQEDDCHKHandler
                 '===RULES==========================================================
                 '32. If interpreted_qualifiers ends with a comma, report error 32.
                 '==================================================================
-                Dim strTest As String
-                strTest = .Item("interpreted_qualifiers").ToString
+                Dim qualifiers As String
+                qualifiers = .Item("interpreted_qualifiers").ToString
                 ' Trailing spaces are ignored, so "J, " still counts as ending with a comma.
-                If strTest.Trim.EndsWith(",") Then
+                If qualifiers.Trim.EndsWith(",") Then
                     AddError(e.Row, e.Row.Table.Columns("interpreted_qualifiers"), EddErrors.QUALIFIERS_56_ERR)
                 Else
                     RemoveError(e.Row, e.Row.Table.Columns("interpreted_qualifiers"), EddErrors.QUALIFIERS_56_ERR)
@@ -40,9 +40,9 @@ Partial Public Class EQEDDCHKHandler
                 '===RULES==========================================================
                 '33. If lab_qualifiers ends with a comma, report error 33.
                 '==================================================================
-                Dim strTest As String
-                strTest = .Item("lab_qualifiers").ToString
-                If strTest.Trim.EndsWith(",") Then
+                Dim qualifiers As String
+                qualifiers = .Item("lab_qualifiers").ToString
+                If qualifiers.Trim.EndsWith(",") Then
                     AddError(e.Row, e.Row.Table.Columns("lab_qualifiers"), EddErrors.QUALIFIERS_57_ERR)
                 Else
                     RemoveError(e.Row, e.Row.Table.Columns("lab_qualifiers"), EddErrors.QUALIFIERS_57_ERR)
@@ -60,17 +60,17 @@ Partial Public Class EQEDDCHKHandler
                 '34. If dilution_factor is less than 1 and the prep_method field does 
                 'not include SW5035,then report error 34.
                 '==================================================================
-                Dim strTest As String
-                Dim strTest1 As String
-                strTest = .Item("dilution_factor").ToString
+                Dim dilutionFactor As String
+                Dim prepMethod As String
+                dilutionFactor = .Item("dilution_factor").ToString
                 ' Val returns 0 for text that does not start with a number, so a non-numeric
                 ' dilution factor counts as below 1.
-                If Val(strTest) < 1 Then
-                    strTest1 = .Item("prep_method").ToString
+                If Val(dilutionFactor) < 1 Then
+                    prepMethod = .Item("prep_method").ToString
                     ' A DBNull prep_method becomes an empty string, which equals Nothing here and
                     ' so raises the error. Contains is case-sensitive even under Option Compare
                     ' Text.
-                    If strTest1 = Nothing Or Not strTest1.Trim.Contains("SW5035") Then
+                    If prepMethod = Nothing Or Not prepMethod.Trim.Contains("SW5035") Then
                         AddError(e.Row, e.Row.Table.Columns("dilution_factor"), EddErrors.RESULT_58_ERR)
                     Else
                         RemoveError(e.Row, e.Row.Table.Columns("dilution_factor"), EddErrors.RESULT_58_ERR)
@@ -99,7 +99,7 @@ Partial Public Class EQEDDCHKHandler
             Dim action_level_code As String
             Dim analyticMethod As String
             Dim qryFilter As String
-            Dim warningLevelRow As DataRow()
+            Dim warningLevelRows As DataRow()
             Try
                 ' Error 13 is cleared rather than raised when either lookup table is missing, the
                 ' parameter table or action level list is empty, a required cell is null, or
@@ -158,12 +158,12 @@ Partial Public Class EQEDDCHKHandler
                     ' warning bound.
                     qryFilter = String.Format("param_code='{0}' and action_level_code='{1}' and (warning_level is not null or warning_level_min is not null) and unit is not null and LEN(unit) > 0 and analytic_method='{2}' and fraction='N' and matrix='{3}'", paramCode.Replace("'", "''"), action_level_code.Replace("'", "''"), analyticMethod, .Item("sample_matrix_code").ToString.Replace("'", "''"))
 
-                    warningLevelRow = Efd.package.Tables("dt_action_level_parameter").Select(qryFilter)
-                    If warningLevelRow.Length > 0 Then
+                    warningLevelRows = Efd.package.Tables("dt_action_level_parameter").Select(qryFilter)
+                    If warningLevelRows.Length > 0 Then
                         ' Only the first matching action level row is used. The conversion below
                         ' runs only when its unit differs from the reported unit.
-                        If reportedUnit.ToLower <> warningLevelRow(0).Item("unit").ToString.ToLower Then
-                            qryFilter = String.Format("reported_unit='{0}' and target_unit='{1}'", reportedUnit.Replace("'", "''"), warningLevelRow(0).Item("unit").ToString.Replace("'", "''"))
+                        If reportedUnit.ToLower <> warningLevelRows(0).Item("unit").ToString.ToLower Then
+                            qryFilter = String.Format("reported_unit='{0}' and target_unit='{1}'", reportedUnit.Replace("'", "''"), warningLevelRows(0).Item("unit").ToString.Replace("'", "''"))
                             Dim conversionRows() As DataRow = Efd.package.Tables("rt_unit_conversion_factor").Select(qryFilter)
 
                             ' With no conversion path the units cannot be compared, so the check
@@ -182,21 +182,21 @@ Partial Public Class EQEDDCHKHandler
 
                         ' Both bounds are inclusive, e.g. min 6.5 and max 8.5 pass 6.5 and 8.5 but
                         ' flag 8.6.
-                        If Not warningLevelRow(0).IsNull("warning_level") AndAlso Not warningLevelRow(0).IsNull("warning_level_min") Then
-                            Dim warningLevelMax As Double = Double.Parse(warningLevelRow(0).Item("warning_level").ToString)
-                            Dim warningLevelMin As Double = Double.Parse(warningLevelRow(0).Item("warning_level_min").ToString)
+                        If Not warningLevelRows(0).IsNull("warning_level") AndAlso Not warningLevelRows(0).IsNull("warning_level_min") Then
+                            Dim warningLevelMax As Double = Double.Parse(warningLevelRows(0).Item("warning_level").ToString)
+                            Dim warningLevelMin As Double = Double.Parse(warningLevelRows(0).Item("warning_level_min").ToString)
                             If resultValue <= warningLevelMax AndAlso resultValue >= warningLevelMin Then
                                 RemoveError(e.Row, e.Row.Table.Columns("result_value"), EddErrors.ERR13)
                                 Exit Sub
                             End If
-                        ElseIf Not warningLevelRow(0).IsNull("warning_level") Then
-                            Dim warningLevel As Double = Double.Parse(warningLevelRow(0).Item("warning_level").ToString)
+                        ElseIf Not warningLevelRows(0).IsNull("warning_level") Then
+                            Dim warningLevel As Double = Double.Parse(warningLevelRows(0).Item("warning_level").ToString)
                             If resultValue <= warningLevel Then
                                 RemoveError(e.Row, e.Row.Table.Columns("result_value"), EddErrors.ERR13)
                                 Exit Sub
                             End If
-                        ElseIf Not warningLevelRow(0).IsNull("warning_level_min") Then
-                            Dim warningLevelMin As Double = Double.Parse(warningLevelRow(0).Item("warning_level_min").ToString)
+                        ElseIf Not warningLevelRows(0).IsNull("warning_level_min") Then
+                            Dim warningLevelMin As Double = Double.Parse(warningLevelRows(0).Item("warning_level_min").ToString)
                             If resultValue >= warningLevelMin Then
                                 RemoveError(e.Row, e.Row.Table.Columns("result_value"), EddErrors.ERR13)
                                 Exit Sub
